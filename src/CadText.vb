@@ -79,6 +79,7 @@ Friend Class CadText
 
     Public Overrides Sub Draw(ByVal ctrl As CadControl, ByVal g As System.Drawing.Graphics, Optional ByVal translation As Vector3D = Nothing)
         If Me.Visible = False Then Exit Sub
+        If translation Is Nothing Then translation = New Vector3D(0, 0, 0)
         Dim l As Layer = ctrl.layers.GetLayer(ItemLayer)
 
         Dim plcc As Point = ctrl.absCoordToScreen(Me.Location + translation)

@@ -30,7 +30,7 @@ Public Class DXFfile
     ''' <summary>
     ''' Returns the layer whose name matches exactly, otherwise the first layer in the table.
     ''' </summary>
-    Public Function FindLayer(ByVal name As String) As Layer
+    Public Function FindLayer(ByVal name As String) As Tables.Layer
         If dxffile Is Nothing Then
             Return Nothing
         Else
@@ -219,26 +219,26 @@ Public Class DXFfile
     Private Sub AddTables()
         ' Each colour is set by list index, so each index must stay next to the Add call it
         ' belongs to.
-        Dim layers As New List(Of Layer)
-        layers.Add(New Layer("0"))
+        Dim layers As New List(Of Tables.Layer)
+        layers.Add(New Tables.Layer("0"))
         layers(0).Color = AciColor.Default
-        layers.Add(New Layer("BLOCK_TEXT"))
+        layers.Add(New Tables.Layer("BLOCK_TEXT"))
         layers(1).Color = AciColor.Yellow
-        layers.Add(New Layer("GL"))
+        layers.Add(New Tables.Layer("GL"))
         layers(2).Color = AciColor.Green
-        layers.Add(New Layer("MANHOLE"))
+        layers.Add(New Tables.Layer("MANHOLE"))
         layers(3).Color = AciColor.Magenta
-        layers.Add(New Layer("MANHOLE_COV"))
+        layers.Add(New Tables.Layer("MANHOLE_COV"))
         layers(4).Color = AciColor.Green
-        layers.Add(New Layer("REMARK"))
+        layers.Add(New Tables.Layer("REMARK"))
         layers(5).Color = AciColor.Blue
-        layers.Add(New Layer("SCALE_LINE"))
+        layers.Add(New Tables.Layer("SCALE_LINE"))
         layers(6).Color = AciColor.Cyan
-        layers.Add(New Layer("SCALE_TEXT"))
+        layers.Add(New Tables.Layer("SCALE_TEXT"))
         layers(7).Color = AciColor.Cyan
-        layers.Add(New Layer("SEWER"))
+        layers.Add(New Tables.Layer("SEWER"))
         layers(8).Color = AciColor.Blue
-        layers.Add(New Layer("TICKS"))
+        layers.Add(New Tables.Layer("TICKS"))
         layers(9).Color = AciColor.Cyan
 
         For Each layer In layers

@@ -148,8 +148,7 @@ Friend Class Ellipse
 
     ''' <summary>
     ''' Uses the same radial construction as DistanceFromPoint, but the centre is shifted by offset.
-    ''' The result is pt minus that radial point in XY with Z set to 0, not a position on the
-    ''' ellipse.
+    ''' The result is that radial point, a position on the shifted ellipse, with Z set to 0.
     ''' </summary>
     Friend Overrides Function GetClosestPoint(ByVal pt As Vector3D, ByVal offset As Vector3D) As Vector3D
 
@@ -175,7 +174,7 @@ Friend Class Ellipse
         Dim p3 As Vector2D = (Location + offset).ProjectonXYPlane() + v12
 
 
-        Return New Vector3D((p2.X - p3.X), (p2.Y - p3.Y), 0)
+        Return New Vector3D(p3.X, p3.Y, 0)
 
     End Function
 

@@ -13,6 +13,10 @@ Friend Class Polygon
     Private offset As Vector3D = Nothing
     Friend Color As System.Drawing.Color = Color.White
     Friend ColorByLayer As Boolean = True
+    ''' <summary>
+    ''' False for an open Polyline, which has no edge from the last point back to the first.
+    ''' </summary>
+    Protected Closed As Boolean = True
 
     Public Sub New(ByRef lyr As String, ByVal ParamArray pts() As Vector3D)
         MyBase.New()
@@ -69,7 +73,7 @@ Friend Class Polygon
 
         Next
         'draws a line from the last point of polygon to the first
-        g.DrawLine(p, pt2, ctrl.absCoordToScreen(Points(0) + translation))
+        If Closed Then g.DrawLine(p, pt2, ctrl.absCoordToScreen(Points(0) + translation))
 
         ' The snap marker is a 12 px square centred on DrawSnapBox, which is not shifted by
         ' translation.
@@ -116,6 +120,11 @@ Friend Class Polygon
 
         For Each pt21 In Me.Points
             pt1 = pt21
+            ' An open polyline has no closing edge, so its first point only seeds pt2.
+            If pt2 Is Nothing And Not Closed Then
+                pt2 = pt1
+                Continue For
+            End If
             ' pt2 starts as the last vertex, so the first edge checked is the closing edge from
             ' last to first.
             If pt2 Is Nothing Then
@@ -177,7 +186,7 @@ Friend Class Polygon
         p2 = (p1 + offset).ProjectonXYPlane()
         p3 = (Me.Points.First + offset).ProjectonXYPlane()
 
-        If MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then
+        If Closed AndAlso MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then
             Return True
         Else
 
