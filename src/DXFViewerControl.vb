@@ -56,13 +56,13 @@ Public Class DXFViewerControl
         Dim translatePt As Func(Of LibCadGraphics.Vector3D, netDxf.Vector3) = Function(p As LibCadGraphics.Vector3D)
                                                                                   Return New netDxf.Vector3(p.X, p.Y, p.Z)
                                                                               End Function
-        ' Returns the layer with a matching name, falls back to the first layer when none matches,
-        ' and returns Nothing when the document has no layers.
+        ' Returns the layer whose name matches regardless of case, as the control's layers do; falls
+        ' back to the first layer when none matches, and returns Nothing when the document has none.
         Dim translateLayer As Func(Of String, netDxf.Tables.Layer) = Function(name As String)
                                                                          If doc Is Nothing Then Return Nothing
                                                                          If doc.Layers.Count = 0 Then Return Nothing
                                                                          For Each lyr In doc.Layers
-                                                                             If name = lyr.Name Then
+                                                                             If UCase(name) = UCase(lyr.Name) Then
                                                                                  Return lyr
                                                                              End If
                                                                          Next
