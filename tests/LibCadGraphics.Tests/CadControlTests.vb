@@ -71,10 +71,7 @@ Public Class CadControlTests
         Assert.False(line.Selected)
         LeftClick(c, Screen(c, 60, 50, 0, 8))
         Assert.False(line.Selected)
-        Mouse(c, "Move", MouseButtons.None, Screen(c, 190, 140))
-        Mouse(c, "Down", MouseButtons.Left, Screen(c, 190, 140))
-        Mouse(c, "Move", MouseButtons.Left, Screen(c, 210, 160))
-        Mouse(c, "Up", MouseButtons.Left, Screen(c, 210, 160))
+        Drag(c, Screen(c, 190, 140), Screen(c, 210, 160))
         Assert.True(pt.Selected)
         Assert.False(line.Selected)
         LeftClick(c, Screen(c, 60, 50))
@@ -194,10 +191,7 @@ Public Class CadControlTests
         c.SelectEnabled = True
         c.DrawnItems.AddRange({open, closed})
         Painted(c)
-        Mouse(c, "Move", MouseButtons.None, Screen(c, 40, 40))
-        Mouse(c, "Down", MouseButtons.Left, Screen(c, 40, 40))
-        Mouse(c, "Move", MouseButtons.Left, Screen(c, 60, 60))
-        Mouse(c, "Up", MouseButtons.Left, Screen(c, 60, 60))
+        Drag(c, Screen(c, 40, 40), Screen(c, 60, 60))
         Assert.True(closed.Selected)
         Assert.False(open.Selected)
         c.SnapEnabled = True

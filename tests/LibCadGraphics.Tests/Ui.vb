@@ -36,6 +36,16 @@ Module Ui
         Mouse(ctrl, "Up", MouseButtons.Left, pt)
     End Sub
 
+    ''' <summary>
+    ''' A left-button drag from one point to another.
+    ''' </summary>
+    Sub Drag(ByVal ctrl As Control, ByVal from As Point, ByVal [to] As Point)
+        Mouse(ctrl, "Move", MouseButtons.None, from)
+        Mouse(ctrl, "Down", MouseButtons.Left, from)
+        Mouse(ctrl, "Move", MouseButtons.Left, [to])
+        Mouse(ctrl, "Up", MouseButtons.Left, [to])
+    End Sub
+
     Function Screen(ByVal c As CadControl, ByVal x As Double, ByVal y As Double, Optional ByVal dx As Integer = 0, Optional ByVal dy As Integer = 0) As Point
         Dim p = c.absCoordToScreen(New Vector3D(x, y, 0))
         Return New Point(p.X + dx, p.Y + dy)
