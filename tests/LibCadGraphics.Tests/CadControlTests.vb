@@ -40,8 +40,7 @@ Public Class CadControlTests
 
     <Fact>
     Public Sub ViewerMenu_Zooms_AndTheCursorIsReportedInDrawingUnits()
-        Dim v = Shown(New DXFViewerControl())
-        v.LoadDxfFromFile("sample.dxf")
+        Dim v = ShownSample()
         Dim c = v.CadControl1
         Dim reported As Vector2D = Nothing
         AddHandler v.OnCursorPositionChanged, Sub(pt) reported = pt

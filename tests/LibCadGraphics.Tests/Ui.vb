@@ -19,6 +19,15 @@ Module Ui
     End Function
 
     ''' <summary>
+    ''' A shown viewer holding example/sample.dxf.
+    ''' </summary>
+    Function ShownSample() As DXFViewerControl
+        Dim v = Shown(New DXFViewerControl())
+        v.LoadDxfFromFile("sample.dxf")
+        Return v
+    End Function
+
+    ''' <summary>
     ''' Raises the control's mouse event named by what (Move, Down, Up, Click, Wheel, DoubleClick).
     ''' </summary>
     Sub Mouse(ByVal ctrl As Control, ByVal what As String, ByVal button As MouseButtons, ByVal pt As Point, Optional ByVal delta As Integer = 0)

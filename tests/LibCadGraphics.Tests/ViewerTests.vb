@@ -19,8 +19,7 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub LoadDxfFromFile_ShowsEveryEntityFittedInItsColours()
-        Dim v = Shown(New DXFViewerControl())
-        v.LoadDxfFromFile("sample.dxf")
+        Dim v = ShownSample()
         Dim items = v.CadControl1.DrawnItems
         Assert.Equal({"Line", "Line", "Polyline", "Polygon", "CadText", "Ellipse", "Ellipse", "CadPoint", "Block"}, Kinds(v))
         Dim open = CType(items(2), Polyline)
@@ -52,16 +51,14 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub Clear_RemovesTheShownDrawing()
-        Dim v = Shown(New DXFViewerControl())
-        v.LoadDxfFromFile("sample.dxf")
+        Dim v = ShownSample()
         v.Clear()
         Assert.Empty(v.CadControl1.DrawnItems)
     End Sub
 
     <Fact>
     Public Sub ExportDxf_WritesTheLoadedDrawingLoadably()
-        Dim v = Shown(New DXFViewerControl())
-        v.LoadDxfFromFile("sample.dxf")
+        Dim v = ShownSample()
         Dim path = TempDxf()
         v.ExportDxf(path)
         Dim again = Shown(New DXFViewerControl())
@@ -73,8 +70,7 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub ExportDrawnData_WritesBinaryDxfOfTheDrawnItemsOnTheirLayers()
-        Dim v = Shown(New DXFViewerControl())
-        v.LoadDxfFromFile("sample.dxf")
+        Dim v = ShownSample()
         Dim path = TempDxf()
         v.ExportDrawnData(path)
         Assert.Equal("AutoCAD Binary DXF" & vbCrLf & ChrW(26) & ChrW(0), Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(path), 0, 22))
