@@ -139,7 +139,8 @@ Friend Class DxfReader
             Case "ELLIPSE"
                 Dim axis = rec.Pt(11)
                 Dim major = 2 * Math.Sqrt(axis.X ^ 2 + axis.Y ^ 2 + axis.Z ^ 2)
-                entity = New Ellipse With {.Center = rec.Pt(10), .MajorAxis = major, .MinorAxis = major * rec.Num(40, 1)}
+                entity = New Ellipse With {.Center = rec.Pt(10), .MajorAxis = major, .MinorAxis = major * rec.Num(40, 1),
+                    .MajorAxisDirection = New Vector3(2 * axis.X / major, 2 * axis.Y / major, 2 * axis.Z / major)}
             Case "POINT"
                 entity = New Point With {.Location = rec.Pt(10)}
             Case "INSERT"

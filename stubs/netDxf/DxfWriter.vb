@@ -118,39 +118,53 @@ Friend Class DxfWriter
         W(0, "EOF")
     End Sub
 
-    Private Sub Start(ByVal kind As String, ByVal e As EntityObject)
-        W(0, kind)
-        W(8, e.Layer.Name)
+    ''' <summary>
+    ''' Writes an entity's common groups, then its own subclass marker (group 100), which readers of
+    ''' AC1015 and later expect after the AcDbEntity one.
+    ''' </summary>
+    Private Sub Start(ByVal kind As String, ByVal e As EntityObject, ByVal subclass As String)
+        StartRecord(kind, e.Layer)
         If Not e.Color.Equals(AciColor.ByLayer) Then W(62, e.Color.Index)
         If e.LineTypeScale <> 1 Then W(48, e.LineTypeScale)
+        W(100, subclass)
+    End Sub
+
+    ''' <summary>
+    ''' Writes an entity's kind, its layer, its AcDbEntity marker and the markers that follow.
+    ''' </summary>
+    Private Sub StartRecord(ByVal kind As String, ByVal layer As Layer, ParamArray subclasses As String())
+        W(0, kind)
+        W(8, layer.Name)
+        W(100, "AcDbEntity")
+        For Each s In subclasses
+            W(100, s)
+        Next
     End Sub
 
     Private Sub WriteEntity(ByVal e As EntityObject)
         Select Case e.Type
             Case EntityType.Line
                 Dim line = CType(e, Line)
-                Start("LINE", e)
+                Start("LINE", e, "AcDbLine")
                 WritePoint(10, line.StartPoint)
                 WritePoint(11, line.EndPoint)
             Case EntityType.Polyline
                 Dim poly = CType(e, Polyline)
                 ' Vertices off the XY plane make it a 3D polyline (flag 8, vertex flag 32).
                 Dim is3D = poly.Vertexes.Any(Function(v) v.Location.Z <> 0)
-                Start("POLYLINE", e)
+                Start("POLYLINE", e, If(is3D, "AcDb3dPolyline", "AcDb2dPolyline"))
                 W(66, 1)
                 WritePoint(10, New Vector3())
                 W(70, If(poly.IsClosed, 1, 0) + If(is3D, 8, 0))
                 For Each v In poly.Vertexes
-                    W(0, "VERTEX")
-                    W(8, e.Layer.Name)
+                    StartRecord("VERTEX", e.Layer, "AcDbVertex", If(is3D, "AcDb3dPolylineVertex", "AcDb2dVertex"))
                     WritePoint(10, v.Location)
                     W(70, If(is3D, 32, 0))
                 Next
-                W(0, "SEQEND")
-                W(8, e.Layer.Name)
+                StartRecord("SEQEND", e.Layer)
             Case EntityType.LightWeightPolyline
                 Dim poly = CType(e, LwPolyline)
-                Start("LWPOLYLINE", e)
+                Start("LWPOLYLINE", e, "AcDbPolyline")
                 W(90, poly.Vertexes.Count)
                 W(70, If(poly.IsClosed, 1, 0))
                 W(38, poly.Elevation)
@@ -159,12 +173,12 @@ Friend Class DxfWriter
                     W(20, v.Location.Y)
                 Next
             Case EntityType.Text
-                Start("TEXT", e)
-                WriteText(CType(e, Text), 73)
+                Start("TEXT", e, "AcDbText")
+                WriteText(CType(e, Text), 73, "AcDbText")
             Case EntityType.MText
                 Dim mtext = CType(e, MText)
                 Dim a = CInt(mtext.AttachmentPoint)
-                Start("MTEXT", e)
+                Start("MTEXT", e, "AcDbMText")
                 WritePoint(10, mtext.Position)
                 W(40, mtext.Height)
                 W(50, mtext.Rotation)
@@ -173,42 +187,43 @@ Friend Class DxfWriter
                 W(1, mtext.Value)
             Case EntityType.Circle
                 Dim circle = CType(e, Circle)
-                Start("CIRCLE", e)
+                Start("CIRCLE", e, "AcDbCircle")
                 WritePoint(10, circle.Center)
                 W(40, circle.Radius)
             Case EntityType.Ellipse
                 Dim ellipse = CType(e, Ellipse)
-                Start("ELLIPSE", e)
+                Dim axis = ellipse.MajorAxisDirection
+                Start("ELLIPSE", e, "AcDbEllipse")
                 WritePoint(10, ellipse.Center)
-                WritePoint(11, New Vector3(ellipse.MajorAxis / 2, 0, 0))
+                WritePoint(11, New Vector3(axis.X * ellipse.MajorAxis / 2, axis.Y * ellipse.MajorAxis / 2, axis.Z * ellipse.MajorAxis / 2))
                 W(40, ellipse.MinorAxis / ellipse.MajorAxis)
                 W(41, 0.0)
                 W(42, 2 * Math.PI)
             Case EntityType.Point
-                Start("POINT", e)
+                Start("POINT", e, "AcDbPoint")
                 WritePoint(10, CType(e, Point).Location)
             Case EntityType.Insert
                 Dim ins = CType(e, Insert)
-                Start("INSERT", e)
+                Start("INSERT", e, "AcDbBlockReference")
                 If ins.Attributes.Count > 0 Then W(66, 1)
                 W(2, ins.Block.Name)
                 WritePoint(10, ins.Position)
                 If ins.Attributes.Count = 0 Then Return
                 For Each attr In ins.Attributes.Values
-                    Start("ATTRIB", attr)
+                    Start("ATTRIB", attr, "AcDbText")
+                    WriteText(attr, 74, "AcDbAttribute")
                     W(2, attr.Tag)
                     W(70, 0)
-                    WriteText(attr, 74)
                 Next
-                W(0, "SEQEND")
-                W(8, e.Layer.Name)
+                StartRecord("SEQEND", e.Layer)
         End Select
     End Sub
 
     ''' <summary>
-    ''' Writes a TEXT's or ATTRIB's own groups; vertical is the group of its vertical justification.
+    ''' Writes a TEXT's or ATTRIB's own groups; vertical is the group of its vertical justification,
+    ''' which follows the subclass marker second.
     ''' </summary>
-    Private Sub WriteText(ByVal txt As Text, ByVal vertical As Integer)
+    Private Sub WriteText(ByVal txt As Text, ByVal vertical As Integer, ByVal second As String)
         Dim a = CInt(txt.Alignment)
         WritePoint(10, txt.Position)
         W(40, txt.Height)
@@ -217,6 +232,7 @@ Friend Class DxfWriter
         W(7, txt.Style.Name)
         W(72, a Mod 10)
         If a <> 0 Then WritePoint(11, txt.Position)
+        W(100, second)
         W(vertical, a \ 10)
     End Sub
 End Class

@@ -166,7 +166,7 @@ Namespace Entities
     End Class
 
     ''' <summary>
-    ''' An ellipse whose major axis lies along X; both axes are full lengths.
+    ''' An ellipse whose major axis lies along X unless read otherwise; both axes are full lengths.
     ''' </summary>
     Public Class Ellipse
         Inherits EntityObject
@@ -178,6 +178,10 @@ Namespace Entities
         Public Property Center As Vector3
         Public Property MajorAxis As Double
         Public Property MinorAxis As Double
+        ''' <summary>
+        ''' The major axis's unit direction.
+        ''' </summary>
+        Friend MajorAxisDirection As New Vector3(1, 0, 0)
     End Class
 
     Public Class Point
