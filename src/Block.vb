@@ -26,9 +26,11 @@ Class Block
         b.AddBoundary(bound)
     End Sub
     Public Overrides Sub Draw(ctrl As CadControl, g As System.Drawing.Graphics, Optional translation As Vector3D = Nothing)
+        If translation Is Nothing Then translation = New Vector3D(0, 0, 0)
         For Each itm In lstDrawnItems
-            ' Each child is drawn offset by Location.
-            itm.Draw(ctrl, g, Location)
+            ' Each child is drawn offset by Location and by the translation this block is drawn
+            ' with.
+            itm.Draw(ctrl, g, Location + translation)
         Next
         If Me.DrawSnapBox IsNot Nothing Then
             Dim pt = ctrl.absCoordToScreen(DrawSnapBox)
@@ -42,7 +44,7 @@ Class Block
         Dim retPt As Vector3D = Nothing
         Dim dist = Double.PositiveInfinity
         For Each itm In Me.lstDrawnItems
-            Dim p = itm.GetClosestPoint(pt, New Vector3D(Me.Location.X, Me.Location.Y, 0))
+            Dim p = itm.GetClosestPoint(pt, New Vector3D(Me.Location.X, Me.Location.Y, 0) + offset)
             If ((p - pt).Magintude < dist) Then
                 dist = (p - pt).Magintude
                 retPt = p
@@ -60,8 +62,10 @@ Class Block
         Return (Location - pt).Magintude
     End Function
     Friend Overrides Function SelectionRectangleIntersects(pt1 As Vector2D, pt2 As Vector2D) As Boolean
+        ' Children hold block-local coordinates, so the rectangle is moved into them.
+        Dim shift As New Vector2D(Location.X, Location.Y)
         For Each itm In lstDrawnItems
-            If itm.SelectionRectangleIntersects(pt1, pt2) Then Return True
+            If itm.SelectionRectangleIntersects(pt1 - shift, pt2 - shift) Then Return True
         Next
         Return False
     End Function

@@ -95,7 +95,9 @@ Public Class CadControl
                 If st.Y < it.Y Then yy = st.Y Else yy = it.Y
                 Dim ww As Integer = Math.Abs(st.X - it.X)
                 Dim hh As Integer = Math.Abs(st.Y - it.Y)
-                gfx.FillRectangle(New SolidBrush(Color.FromArgb(100, Color.CornflowerBlue)), xx, yy, ww, hh)
+                Using dragBrush As New SolidBrush(Color.FromArgb(100, Color.CornflowerBlue))
+                    gfx.FillRectangle(dragBrush, xx, yy, ww, hh)
+                End Using
             End If
 
         End If
@@ -192,9 +194,10 @@ Public Class CadControl
         If e.Button = Windows.Forms.MouseButtons.Middle Then
             Cursor = System.Windows.Forms.Cursors.Cross
             mode = ScreenMode.Normal
-        ElseIf e.Button = Windows.Forms.MouseButtons.Left Then
+        ElseIf e.Button = Windows.Forms.MouseButtons.Left And ShowDragBox Then
             ShowDragBox = False
-            ' This runs on every left release, including a plain click with no drag.
+            ' This runs on every left release that ends a box started with selection on, including
+            ' a plain click with no drag.
             ActivateDragBoxSelections()
         End If
     End Sub
@@ -253,7 +256,7 @@ Public Class CadControl
     Private Sub Snaps(pt As Vector3D)
         Dim closestObj As CadControlDrawableItem = Nothing
         Dim closestPoint As Vector3D = Nothing
-        Dim closestpoint_d As Integer = Int32.MaxValue
+        Dim closestpoint_d As Double = Int32.MaxValue
 
         For Each d In DrawnItems
             ' Every item's snap marker is cleared on each pass, so at most one item shows one.
@@ -269,9 +272,9 @@ Public Class CadControl
                 ' polygons snap regardless of SnapPoints and SnapLines.
                 If Not TypeOf (d) Is CadText Then
                     Dim cp As Vector3D = d.GetClosestPoint(pt, New Vector3D(0, 0, 0))
-                    ' The world distance is rounded to an Integer before comparing, so anything
-                    ' under 0.5 units counts as 0.
-                    Dim dist As Integer = CInt((cp - pt).Magintude)
+                    ' A block with no children has no closest point.
+                    If cp Is Nothing Then Continue For
+                    Dim dist As Double = (cp - pt).Magintude
                     If dist < closestpoint_d Then
                         closestObj = d
                         closestpoint_d = dist
@@ -364,10 +367,11 @@ Public Class CadControl
     Private Sub CadControl_Scroll(sender As Object, e As ScrollEventArgs) Handles Me.Scroll
         Dim changeVal As Integer = e.NewValue - e.OldValue
         If e.ScrollOrientation = ScrollOrientation.VerticalScroll Then
-            OriginPoint.Y += changeVal * zoom
+            OriginPoint.Y += changeVal / zoom
         Else
-            OriginPoint.X += changeVal * zoom
+            OriginPoint.X += changeVal / zoom
         End If
+        Invalidate()
     End Sub
 
 

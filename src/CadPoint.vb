@@ -23,7 +23,9 @@ Class CadPoint
         Dim dpen = ctrl.layers.GetLayer(ItemLayer)
         ' The pen is rebuilt only when the layer colour changes, and it keeps the current width.
         If Me.p.Color <> dpen.LayerColor Then
-            Me.p = New System.Drawing.Pen(dpen.LayerColor, Me.p.Width)
+            Using oldPen = Me.p
+                Me.p = New System.Drawing.Pen(dpen.LayerColor, oldPen.Width)
+            End Using
         End If
         ' Saved so the dotted style used for selection can be reset after drawing.
         Dim drsav = CType(Me.p.DashStyle, Integer)

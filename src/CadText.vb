@@ -88,6 +88,7 @@ Friend Class CadText
         ' measures at 20 and draws at about 17.4.
         Dim f As Font = New Font(TextFont.FontFamily, CSng(TextFont.Size * ctrl.zoom))
         Dim sf As SizeF = TextRenderer.MeasureText(Me.Text, f)
+        f.Dispose()
 
         f = New Font(TextFont.FontFamily, CSng(TextFont.Size * ctrl.zoom / 1.15))
         ' fla is pixels per design unit. Times the cell ascent it gives the ascent in pixels,
@@ -138,10 +139,12 @@ Friend Class CadText
 
         If ColorByLayer Then
             If brs.Color <> l.LayerColor Then
+                brs.Dispose()
                 brs = New SolidBrush(l.LayerColor)
             End If
         Else
             If brs.Color <> Color Then
+                brs.Dispose()
                 brs = New SolidBrush(Color)
             End If
         End If
@@ -163,14 +166,16 @@ Friend Class CadText
 
 
                 g.DrawString(Me.Text, f, brs, ptr)
-                ' This clears every transform on g, including any that was set before Draw was
-                ' called.
-                g.ResetTransform()
             Catch ex As Exception
 
+            Finally
+                ' This clears every transform on g, including any that was set before Draw was
+                ' called, also when drawing failed.
+                g.ResetTransform()
             End Try
 
         End If
+        f.Dispose()
 
     End Sub
 

@@ -151,6 +151,8 @@ Public Class DXFViewerControl
     End Sub
 
     Private Sub ExportDXFToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExportDXFToolStripMenuItem.Click
+        ' With no drawing loaded there is nothing to export.
+        If DXFFile Is Nothing Then Exit Sub
         Dim dlg = New SaveFileDialog
 
         dlg.Filter = "DXF File (*.dxf)|*.dxf"

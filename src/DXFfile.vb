@@ -15,9 +15,8 @@ Public Class DXFfile
     Public Sub New(Optional ByVal fname As String = "")
 
         If fname = "" Then
-            ' GetTempFileName creates an empty .tmp file on disk, and appending ".dxf" gives a
-            ' name like "abc.tmp.dxf", so that .tmp file is left beside the drawing.
-            FileName = System.IO.Path.GetTempFileName + ".dxf"
+            ' A random name in the temporary folder; no file is made until WriteFile.
+            FileName = System.IO.Path.Combine(System.IO.Path.GetTempPath, System.IO.Path.GetRandomFileName + ".dxf")
         Else
             FileName = fname
         End If

@@ -77,10 +77,11 @@ Friend Class Ellipse
         Dim v12 = (p2 - (Location.ProjectonXYPlane())).Unit()
 
         'get the radial point on the ellipse, in the direction we're interested in 
-        Dim r = Math.Sqrt(((New Vector2D((XAxis / 2), 0)).Dot(v12)) ^ 2 + ((New Vector2D(0, (YAxis / 2))).Dot(v12)) ^ 2)
-        ' r is the length of (a*ux, b*uy) for semi-axes a, b and unit direction u. Along an axis
-        ' it equals that semi-axis: a = 2, u = (1,0) gives r = 2. For a = 2, b = 1, u = (0.6,0.8)
-        ' it gives sqrt(1.44 + 0.64), about 1.44.
+        Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
+        ' r is ab / sqrt((b*ux)^2 + (a*uy)^2) for semi-axes a, b and unit direction u, the distance
+        ' from the centre to the curve along u. Along an axis it equals that semi-axis: a = 2,
+        ' u = (1,0) gives r = 2. For a = 2, b = 1, u = (0.6,0.8) it gives 2 / sqrt(0.36 + 2.56),
+        ' about 1.17.
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in
@@ -109,11 +110,15 @@ Friend Class Ellipse
             ' A new pen is made only when the colour changes. The width carries over from the old
             ' pen.
             If p.Color <> l.LayerColor Then
-                p = New Pen(l.LayerColor, p.Width)
+                Using oldPen = p
+                    p = New Pen(l.LayerColor, oldPen.Width)
+                End Using
             End If
         Else
             If p.Color <> Me.Color Then
-                p = New System.Drawing.Pen(Me.Color, p.Width)
+                Using oldPen = p
+                    p = New System.Drawing.Pen(Me.Color, oldPen.Width)
+                End Using
             End If
         End If
 
@@ -167,7 +172,7 @@ Friend Class Ellipse
         Dim v12 = (p2 - (Location + offset).ProjectonXYPlane()).Unit()
 
         'get the radial point on the ellipse, in the direction we're interested in 
-        Dim r = Math.Sqrt(((New Vector2D((XAxis / 2), 0)).Dot(v12)) ^ 2 + ((New Vector2D(0, (YAxis / 2))).Dot(v12)) ^ 2)
+        Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in
@@ -217,8 +222,10 @@ Friend Class Ellipse
         If centertrx < rbotx And centertrx < rtopx Then Return False
         If centertry < rboty And centertry < rtopy Then Return False
 
-        'if the whole bounding rectangle is inside the selection rectangle, then yes
+        'if the bounding rectangle lies within the selection rectangle's height, then yes when it
+        'is wholly inside or a side of the selection rectangle crosses it
         If centertry < rtopy And centerbly > rboty Then
+            If centerblx > rbotx And centertrx < rtopx Then Return True
             If centerblx < rbotx And centertrx > rbotx Then Return True
             If centerblx < rtopx And centertrx > rtopx Then Return True
         End If
@@ -262,7 +269,7 @@ Friend Class Ellipse
 
         'Get the radial point on the ellipse
         Dim v12 = (pt1 - (Location.ProjectonXYPlane())).Unit()
-        Dim r = Math.Sqrt(((New Vector2D((XAxis / 2), 0)).Dot(v12)) ^ 2 + ((New Vector2D(0, (YAxis / 2))).Dot(v12)) ^ 2)
+        Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in

@@ -13,6 +13,8 @@ Friend Class Line
         Pt2 = p2
         ItemLayer = lyr
         p = New Pen(color, 1)
+        Me.Color = color
+        ColorByLayer = False
     End Sub
     Public Sub New(ByVal p1 As Vector3D, ByVal p2 As Vector3D, ByVal lyr As String)
         MyBase.New()
@@ -50,11 +52,15 @@ Friend Class Line
         Dim l As Layer = ctrl.layers.GetLayer(ItemLayer)
         If ColorByLayer Then
             If p.Color <> l.LayerColor Then
-                p = New Pen(l.LayerColor, p.Width)
+                Using oldPen = p
+                    p = New Pen(l.LayerColor, oldPen.Width)
+                End Using
             End If
         Else
             If p.Color <> Me.Color Then
-                p = New System.Drawing.Pen(Me.Color, p.Width)
+                Using oldPen = p
+                    p = New System.Drawing.Pen(Me.Color, oldPen.Width)
+                End Using
             End If
         End If
 
@@ -133,7 +139,7 @@ Friend Class Line
 
     Friend Overrides Function SelectionRectangleIntersects(ByVal rpt1 As Vector2D, ByVal rpt2 As Vector2D) As Boolean
         If rpt1 Is Nothing Or rpt2 Is Nothing Then Return False
-        ' Only X and Y are used. Unlike Polygon, no draw offset is applied.
+        ' Only X and Y are used, in the line's own coordinates.
         Return MathFunctions.RectangleIntersectsLine(rpt1, rpt2, Pt1.ProjectonXYPlane(), Pt2.ProjectonXYPlane())
     End Function
 

@@ -6,11 +6,6 @@ Friend Class Polygon
 
     Public Points As List(Of Vector3D)
     Private p As System.Drawing.Pen
-    ''' <summary>
-    ''' Set by each Draw. SelectionRectangleIntersects uses the translation from the most recent
-    ''' Draw.
-    ''' </summary>
-    Private offset As Vector3D = Nothing
     Friend Color As System.Drawing.Color = Color.White
     Friend ColorByLayer As Boolean = True
     ''' <summary>
@@ -45,16 +40,19 @@ Friend Class Polygon
 
         If ColorByLayer Then
             If p.Color <> l.LayerColor Then
-                p = New Pen(l.LayerColor, p.Width)
+                Using oldPen = p
+                    p = New Pen(l.LayerColor, oldPen.Width)
+                End Using
             End If
         Else
             If p.Color <> Me.Color Then
-                p = New System.Drawing.Pen(Me.Color, p.Width)
+                Using oldPen = p
+                    p = New System.Drawing.Pen(Me.Color, oldPen.Width)
+                End Using
             End If
         End If
 
         If translation Is Nothing Then translation = New Vector3D(0, 0, 0)
-        Me.offset = translation
 
         Dim prev As Vector3D = Nothing
         Dim pt1, pt2 As Point
@@ -162,8 +160,8 @@ Friend Class Polygon
     End Function
 
     ''' <summary>
-    ''' Every edge, including the closing one, is tested in XY after shifting by the last Draw's
-    ''' offset.
+    ''' Every edge, including the closing one, is tested in XY in the polygon's own coordinates, as
+    ''' a block hands them on.
     ''' </summary>
     Friend Overrides Function SelectionRectangleIntersects(ByVal pt1 As Vector2D, ByVal pt2 As Vector2D) As Boolean
         If pt1 Is Nothing Or pt2 Is Nothing Then Return False
@@ -175,16 +173,16 @@ Friend Class Polygon
             If p1 Is Nothing Then
                 p1 = pt
             Else
-                p2 = (p1 + offset).ProjectonXYPlane()
-                p3 = (pt + offset).ProjectonXYPlane()
+                p2 = p1.ProjectonXYPlane()
+                p3 = pt.ProjectonXYPlane()
                 If MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then Return True
                 p1 = pt
             End If
         Next
         'Link up last point to first point
 
-        p2 = (p1 + offset).ProjectonXYPlane()
-        p3 = (Me.Points.First + offset).ProjectonXYPlane()
+        p2 = p1.ProjectonXYPlane()
+        p3 = Me.Points.First.ProjectonXYPlane()
 
         If Closed AndAlso MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then
             Return True

@@ -36,6 +36,10 @@ Public Class CadControlTests
         Mouse(c, "DoubleClick", MouseButtons.Middle, p)
         Assert.Equal(z, c.zoom, 5)
         Assert.True(Fits(c, 200, 100))
+        ' Scrolling moves the view by the scrolled pixels, in drawing units at this zoom.
+        Dim x = c.getViewport().X
+        GetType(ScrollableControl).GetMethod("OnScroll", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New ScrollEventArgs(ScrollEventType.SmallIncrement, 0, 10, ScrollOrientation.HorizontalScroll)})
+        Assert.Equal(x + 10 / z, c.getViewport().X, 2)
     End Sub
 
     <Fact>
@@ -63,7 +67,8 @@ Public Class CadControlTests
         c.SelectEnabled = True
         Dim line As New Line(10, 50, 110, 50, "0")
         Dim pt As New CadPoint("0", 200, 150, 0)
-        c.DrawnItems.AddRange({line, pt})
+        Dim el As New Ellipse(New Vector3D(300, 50, 0), 60, 20, "0")
+        c.DrawnItems.AddRange({line, pt, el})
         LeftClick(c, Screen(c, 60, 50, 0, 3))
         Assert.True(line.Selected)
         LeftClick(c, Screen(c, 60, 50, 0, 3))
@@ -73,6 +78,16 @@ Public Class CadControlTests
         Drag(c, Screen(c, 190, 140), Screen(c, 210, 160))
         Assert.True(pt.Selected)
         Assert.False(line.Selected)
+        ' Off its axes the ellipse is measured to its own curve, and a box enclosing it takes it.
+        LeftClick(c, Screen(c, 300 + 0.8 * 17.7, 50 + 0.6 * 17.7))
+        Assert.True(el.Selected)
+        Drag(c, Screen(c, 260, 30), Screen(c, 340, 70))
+        Assert.False(el.Selected)
+        ' With selection off, a release toggles nothing, whatever box was dragged before.
+        c.SelectEnabled = False
+        LeftClick(c, Screen(c, 195, 155))
+        Assert.True(pt.Selected)
+        c.SelectEnabled = True
         LeftClick(c, Screen(c, 60, 50))
         KeyUp(c, Keys.Escape)
         Assert.False(line.Selected Or pt.Selected)
@@ -86,7 +101,8 @@ Public Class CadControlTests
         Dim circle As New Ellipse(New Vector3D(150, 100, 0), 40, 40, "0")
         Dim pt As New CadPoint("0", 50, 50, 0)
         Dim txt As New CadText(New Vector3D(300, 200, 0), "label", 0, New Font("Arial", 10), netDxf.Entities.TextAlignment.BaselineLeft, "0")
-        c.DrawnItems.AddRange({circle, pt, txt})
+        Dim el As New Ellipse(New Vector3D(250, 60, 0), 60, 20, "0")
+        c.DrawnItems.AddRange({circle, pt, txt, el})
         LeftClick(c, Screen(c, 176, 100))
         Assert.Equal({170.0, 100.0}, {circle.DrawSnapBox.X, circle.DrawSnapBox.Y})
         Assert.True(circle.Selected)
@@ -97,9 +113,15 @@ Public Class CadControlTests
         Assert.True(marker.R > 80 And marker.G < 70, marker.ToString())
         Mouse(c, "Move", MouseButtons.None, Screen(c, 302, 200))
         Assert.Null(txt.DrawSnapBox)
+        Mouse(c, "Move", MouseButtons.None, Screen(c, 262, 69))
+        Assert.Equal(1.0, ((el.DrawSnapBox.X - 250) / 30) ^ 2 + ((el.DrawSnapBox.Y - 60) / 10) ^ 2, 3)
         c.SnapPoints = False
         Mouse(c, "Move", MouseButtons.None, Screen(c, 53, 50))
         Assert.Null(pt.DrawSnapBox)
+        ' At zoom 256, 0.4 units is about 100 px, too far to snap.
+        c.zoom = 256
+        Mouse(c, "Move", MouseButtons.None, Screen(c, 170.4, 100))
+        Assert.Null(circle.DrawSnapBox)
     End Sub
 
     <Fact>
@@ -145,6 +167,33 @@ Public Class CadControlTests
         c.layers.GetLayer("ROADS").LayerColor = Color.Lime
         Dim after = Painted(c).GetPixel(p.X, p.Y)
         Assert.True(before.B > 60 And before.G < 30 And after.G > 60 And after.B < 30, before.ToString() & after.ToString())
+        ' A line given its own colour keeps it on any layer.
+        c.DrawnItems.Add(New Line(New Vector3D(10, 30, 0), New Vector3D(200, 30, 0), "Roads", Color.Red))
+        p = Screen(c, 100, 30)
+        Dim own = Painted(c).GetPixel(p.X, p.Y)
+        Assert.True(own.R > 60 And own.G < 30, own.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub Block_DrawsSnapsAndSelectsItsChildrenWhereItStands_NestedToo()
+        Dim c = Shown(New CadControl())
+        c.SelectEnabled = True
+        c.SnapEnabled = True
+        Dim nested As New Block("0", New Vector3D(100, 100, 0), New Block("0", New Vector3D(50, 20, 0), New Line(0, 0, 40, 0, "0")))
+        Dim shapes As New Block("0", New Vector3D(250, 200, 0), New Polygon("0", New Vector3D(0, 0, 0), New Vector3D(20, 0, 0), New Vector3D(20, 20, 0)))
+        ' A block holding nothing has no point to snap to.
+        c.DrawnItems.AddRange({nested, shapes, New Block("0", New Vector3D(150, 120, 0))})
+        Dim p = Screen(c, 170, 120)
+        Dim px = Painted(c).GetPixel(p.X, p.Y)
+        Assert.True(px.R > 60 And px.G > 60, px.ToString())
+        Mouse(c, "Move", MouseButtons.None, Screen(c, 152, 121))
+        Assert.Equal({150.0, 120.0}, {nested.DrawSnapBox.X, nested.DrawSnapBox.Y})
+        Drag(c, Screen(c, 160, 110), Screen(c, 180, 130))
+        Assert.True(nested.Selected)
+        Drag(c, Screen(c, 245, 195), Screen(c, 275, 225))
+        Assert.True(shapes.Selected)
+        Drag(c, Screen(c, 0, 0), Screen(c, 30, 30))
+        Assert.True(shapes.Selected)
     End Sub
 
     <Fact>
