@@ -238,7 +238,6 @@ Public Class CadControlTests
         Dim c = Shown(New CadControl())
         c.SelectEnabled = True
         c.DrawnItems.AddRange({open, closed})
-        Painted(c)
         Drag(c, Screen(c, 40, 40), Screen(c, 60, 60))
         Assert.True(closed.Selected)
         Assert.False(open.Selected)
