@@ -45,8 +45,8 @@ Class Block
         Dim dist = Double.PositiveInfinity
         For Each itm In Me.lstDrawnItems
             Dim p = itm.GetClosestPoint(pt, New Vector3D(Me.Location.X, Me.Location.Y, 0) + offset)
-            If ((p - pt).Magintude < dist) Then
-                dist = (p - pt).Magintude
+            If ((p - pt).Magnitude < dist) Then
+                dist = (p - pt).Magnitude
                 retPt = p
                 ' Remembers which child gave the nearest point; it keeps its old value if no child
                 ' is nearer than infinity.
@@ -59,7 +59,7 @@ Class Block
     ''' Measured to the block's Location only, not to its children.
     ''' </summary>
     Friend Overrides Function DistanceFromPoint(pt As Vector3D) As Single
-        Return (Location - pt).Magintude
+        Return (Location - pt).Magnitude
     End Function
     Friend Overrides Function SelectionRectangleIntersects(pt1 As Vector2D, pt2 As Vector2D) As Boolean
         ' Children hold block-local coordinates, so the rectangle is moved into them.

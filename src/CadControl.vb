@@ -274,7 +274,7 @@ Public Class CadControl
                     Dim cp As Vector3D = d.GetClosestPoint(pt, New Vector3D(0, 0, 0))
                     ' A block with no children has no closest point.
                     If cp Is Nothing Then Continue For
-                    Dim dist As Double = (cp - pt).Magintude
+                    Dim dist As Double = (cp - pt).Magnitude
                     If dist < closestpoint_d Then
                         closestObj = d
                         closestpoint_d = dist

@@ -68,7 +68,7 @@ Class CadPoint
         Return Me.Location + offset
     End Function
     Friend Overrides Function DistanceFromPoint(pt As Vector3D) As Single
-        Return (Me.Location - pt).Magintude
+        Return (Me.Location - pt).Magnitude
     End Function
     Friend Overrides Function SelectionRectangleIntersects(rpt1 As Vector2D, rpt2 As Vector2D) As Boolean
         ' With either corner missing, the point is never selected.

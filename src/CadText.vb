@@ -187,7 +187,7 @@ Friend Class CadText
     End Function
 
     Friend Overrides Function DistanceFromPoint(ByVal pt As Vector3D) As Single
-        Return (Me.Location - pt).Magintude()
+        Return (Me.Location - pt).Magnitude()
     End Function
 
     ''' <summary>

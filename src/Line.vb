@@ -95,18 +95,18 @@ Friend Class Line
     End Function
 
     Public Function Length() As Double
-        Return (Pt2 - Pt1).Magintude()
+        Return (Pt2 - Pt1).Magnitude()
     End Function
 
     Friend Overrides Function DistanceFromPoint(ByVal pt As Vector3D) As Single
         ' First the perpendicular distance to the infinite line, then the distance along it from
         ' Pt1 to the foot.
-        Dim ShorthandDistance As Double = (((Pt2 - Pt1).Cross(Pt1 - pt)).Magintude() / ((Pt2 - Pt1).Magintude()))
-        Dim ChordDistance As Double = (((pt - Pt1).Magintude() ^ 2 - ShorthandDistance ^ 2) ^ 0.5)
+        Dim ShorthandDistance As Double = (((Pt2 - Pt1).Cross(Pt1 - pt)).Magnitude() / ((Pt2 - Pt1).Magnitude()))
+        Dim ChordDistance As Double = (((pt - Pt1).Magnitude() ^ 2 - ShorthandDistance ^ 2) ^ 0.5)
 
         ' If stepping ChordDistance toward Pt2 misses the foot, the foot is behind Pt1 and the
         ' sign flips.
-        If Math.Abs((Pt1 + (GetUnitVector() * ChordDistance) - pt).Magintude() - ShorthandDistance) > 0.00000001 Then
+        If Math.Abs((Pt1 + (GetUnitVector() * ChordDistance) - pt).Magnitude() - ShorthandDistance) > 0.00000001 Then
             ChordDistance = -ChordDistance
             Dim temppt As Vector3D = Pt1 + (GetUnitVector() * -ChordDistance) 'Temp store the point on the other side of the plumb point
         End If
@@ -120,9 +120,9 @@ Friend Class Line
             Return ShorthandDistance
         ElseIf ChordDistance < 0 Then
             'one of the endpoints is closer
-            Return (Pt1 - pt).Magintude
+            Return (Pt1 - pt).Magnitude
         Else
-            Return (Pt2 - pt).Magintude
+            Return (Pt2 - pt).Magnitude
         End If
     End Function
 
@@ -130,7 +130,7 @@ Friend Class Line
     ''' Returns the nearer endpoint plus offset. Ties go to Pt1.
     ''' </summary>
     Friend Overrides Function GetClosestPoint(ByVal pt As Vector3D, ByVal offset As Vector3D) As Vector3D
-        If (Pt1 + offset - pt).Magintude > (Pt2 + offset - pt).Magintude Then
+        If (Pt1 + offset - pt).Magnitude > (Pt2 + offset - pt).Magnitude Then
             Return Pt2 + offset
         Else
             Return Pt1 + offset

@@ -95,8 +95,8 @@ Friend Class Polygon
         Dim min As Double = Double.PositiveInfinity
         Dim minPoint = Me.Points(0)
         For Each pt2 In Me.Points
-            If (pt2 + offset - pt).Magintude < min Then
-                min = (pt2 + offset - pt).Magintude
+            If (pt2 + offset - pt).Magnitude < min Then
+                min = (pt2 + offset - pt).Magnitude
                 minPoint = pt2 + offset
             End If
         Next
@@ -129,18 +129,18 @@ Friend Class Polygon
                 'start with the last point added
                 pt2 = Me.Points(Me.Points.Count - 1)
             End If
-            Dim l1 As Double = (pt2 - pt1).Magintude
+            Dim l1 As Double = (pt2 - pt1).Magnitude
             Dim uv As Vector3D = (pt2 - pt1).Unit()
 
             ' shordist is the perpendicular distance to the infinite line through the edge.
             ' chorddist is the distance from pt1 along that line to the foot of the perpendicular.
             ' Example: pt1 (0,0,0), pt2 (4,0,0) and pt (1,3,0) give 3 and 1, so this edge yields
             ' 3.
-            Dim shordist As Double = ((pt2 - pt1).Cross(pt1 - pt)).Magintude / (pt2 - pt1).Magintude
-            Dim chorddist As Double = Math.Pow(((pt - pt1).Magintude ^ 2 - shordist ^ 2), 0.5)
+            Dim shordist As Double = ((pt2 - pt1).Cross(pt1 - pt)).Magnitude / (pt2 - pt1).Magnitude
+            Dim chorddist As Double = Math.Pow(((pt - pt1).Magnitude ^ 2 - shordist ^ 2), 0.5)
             ' If stepping chorddist toward pt2 does not land at the perpendicular distance from
             ' pt, the foot lies behind pt1, so the sign is flipped.
-            If Math.Abs((pt1 + (uv * chorddist) - pt).Magintude - shordist) > 0.00000001 Then
+            If Math.Abs((pt1 + (uv * chorddist) - pt).Magnitude - shordist) > 0.00000001 Then
                 chorddist = -chorddist
                 Dim tp As Vector3D = pt1 + (uv * -chorddist)
             End If
@@ -149,9 +149,9 @@ Friend Class Polygon
                 If shordist < linedist Then linedist = shordist
             ElseIf chorddist < 0 Then
                 'one of the endpoints is closer
-                If (pt1 - pt).Magintude < linedist Then linedist = (pt1 - pt).Magintude
+                If (pt1 - pt).Magnitude < linedist Then linedist = (pt1 - pt).Magnitude
             Else
-                If (pt2 - pt).Magintude < linedist Then linedist = (pt2 - pt).Magintude
+                If (pt2 - pt).Magnitude < linedist Then linedist = (pt2 - pt).Magnitude
             End If
             pt2 = pt1
         Next

@@ -27,12 +27,12 @@ Public Class Vector3D
         Return New Vector3D(a.X * s, a.Y * s, a.Z * s)
     End Operator
 
-    Public Function Magintude() As Double
+    Public Function Magnitude() As Double
         Return Math.Sqrt(X * X + Y * Y + Z * Z)
     End Function
 
     Public Function Unit() As Vector3D
-        Return Me * (1 / Magintude())
+        Return Me * (1 / Magnitude())
     End Function
 
     Public Function Cross(ByVal v As Vector3D) As Vector3D
