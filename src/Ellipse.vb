@@ -71,10 +71,10 @@ Friend Class Ellipse
         'get the distance between them
 
         'Get the 3d projection of the point onto the X-Y plane
-        Dim p2 As Vector2D = pt.ProjectonXYPlane()
+        Dim p2 As Vector2D = pt.ProjectOnXYPlane()
 
         'find the unit vector from the center of the ellipse to that projection
-        Dim v12 = (p2 - (Location.ProjectonXYPlane())).Unit()
+        Dim v12 = (p2 - (Location.ProjectOnXYPlane())).Unit()
 
         'get the radial point on the ellipse, in the direction we're interested in 
         Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
@@ -85,7 +85,7 @@ Friend Class Ellipse
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in
-        Dim p3 As Vector2D = Location.ProjectonXYPlane() + v12
+        Dim p3 As Vector2D = Location.ProjectOnXYPlane() + v12
 
         'related both of these (the projected point and the radial point) to the x-y plane
         'get the distance between them
@@ -166,17 +166,17 @@ Friend Class Ellipse
         'get the distance between them
 
         'Get the 3d projection of the point onto the X-Y plane
-        Dim p2 As Vector2D = pt.ProjectonXYPlane()
+        Dim p2 As Vector2D = pt.ProjectOnXYPlane()
 
         'find the unit vector from the center of the ellipse to that projection
-        Dim v12 = (p2 - (Location + offset).ProjectonXYPlane()).Unit()
+        Dim v12 = (p2 - (Location + offset).ProjectOnXYPlane()).Unit()
 
         'get the radial point on the ellipse, in the direction we're interested in 
         Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in
-        Dim p3 As Vector2D = (Location + offset).ProjectonXYPlane() + v12
+        Dim p3 As Vector2D = (Location + offset).ProjectOnXYPlane() + v12
 
 
         Return New Vector3D(p3.X, p3.Y, 0)
@@ -188,7 +188,7 @@ Friend Class Ellipse
     ''' </summary>
     Friend Overrides Function SelectionRectangleIntersects(ByVal pt1 As Vector2D, ByVal pt2 As Vector2D) As Boolean
         If pt1 Is Nothing Or pt2 Is Nothing Then Return False
-        Dim center As Vector2D = Location.ProjectonXYPlane()
+        Dim center As Vector2D = Location.ProjectOnXYPlane()
 
         Dim cv As Vector2D = center - New Vector2D(XAxis / 2, YAxis / 2)
 
@@ -268,11 +268,11 @@ Friend Class Ellipse
         'this is the point on the ellipse we're interested in
 
         'Get the radial point on the ellipse
-        Dim v12 = (pt1 - (Location.ProjectonXYPlane())).Unit()
+        Dim v12 = (pt1 - (Location.ProjectOnXYPlane())).Unit()
         Dim r = (XAxis / 2) * (YAxis / 2) / Math.Sqrt(((YAxis / 2) * v12.X) ^ 2 + ((XAxis / 2) * v12.Y) ^ 2)
         v12 = v12 * r
 
         'this is the point on the ellipse we're interested in
-        Return (Location.ProjectonXYPlane() + v12)
+        Return (Location.ProjectOnXYPlane() + v12)
     End Function
 End Class

@@ -140,7 +140,7 @@ Friend Class Line
     Friend Overrides Function SelectionRectangleIntersects(ByVal rpt1 As Vector2D, ByVal rpt2 As Vector2D) As Boolean
         If rpt1 Is Nothing Or rpt2 Is Nothing Then Return False
         ' Only X and Y are used, in the line's own coordinates.
-        Return MathFunctions.RectangleIntersectsLine(rpt1, rpt2, Pt1.ProjectonXYPlane(), Pt2.ProjectonXYPlane())
+        Return MathFunctions.RectangleIntersectsLine(rpt1, rpt2, Pt1.ProjectOnXYPlane(), Pt2.ProjectOnXYPlane())
     End Function
 
 End Class

@@ -173,16 +173,16 @@ Friend Class Polygon
             If p1 Is Nothing Then
                 p1 = pt
             Else
-                p2 = p1.ProjectonXYPlane()
-                p3 = pt.ProjectonXYPlane()
+                p2 = p1.ProjectOnXYPlane()
+                p3 = pt.ProjectOnXYPlane()
                 If MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then Return True
                 p1 = pt
             End If
         Next
         'Link up last point to first point
 
-        p2 = p1.ProjectonXYPlane()
-        p3 = Me.Points.First.ProjectonXYPlane()
+        p2 = p1.ProjectOnXYPlane()
+        p3 = Me.Points.First.ProjectOnXYPlane()
 
         If Closed AndAlso MathFunctions.RectangleIntersectsLine(pt1, pt2, p2, p3) Then
             Return True

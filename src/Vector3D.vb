@@ -39,7 +39,7 @@ Public Class Vector3D
         Return New Vector3D(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X)
     End Function
 
-    Public Function ProjectonXYPlane() As Vector2D
+    Public Function ProjectOnXYPlane() As Vector2D
         Return New Vector2D(X, Y)
     End Function
 End Class
