@@ -14,7 +14,7 @@ Class CadPoint
     Public Sub New(ByRef lyr As String, x As Double, y As Double, z As Double)
         Me.Location = New Vector3D(x, y, z)
         ItemLayer = lyr
-        p = New System.Drawing.Pen(System.Drawing.Color.White, 1)
+        p = New System.Drawing.Pen(System.Drawing.Color.White, DEFAULT_PEN_WIDTH)
     End Sub
     Public Overrides Sub Draw(ctrl As CadControl, g As System.Drawing.Graphics, Optional translation As Vector3D = Nothing)
         If translation Is Nothing Then

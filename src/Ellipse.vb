@@ -9,7 +9,7 @@ Friend Class Ellipse
     Private _Location As Vector3D
     Private _XAxis As Double
     Private _YAxis As Double
-    Private p As System.Drawing.Pen = New System.Drawing.Pen(System.Drawing.Color.White, 1)
+    Private p As System.Drawing.Pen = New System.Drawing.Pen(System.Drawing.Color.White, DEFAULT_PEN_WIDTH)
 
     Friend Color As System.Drawing.Color = Color.White
 

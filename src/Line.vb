@@ -12,7 +12,7 @@ Friend Class Line
         Pt1 = p1
         Pt2 = p2
         ItemLayer = lyr
-        p = New Pen(color, 1)
+        p = New Pen(color, DEFAULT_PEN_WIDTH)
         Me.Color = color
         ColorByLayer = False
     End Sub
@@ -21,14 +21,14 @@ Friend Class Line
         Pt1 = p1
         Pt2 = p2
         ItemLayer = lyr
-        p = New Pen(Drawing.Color.White, 1)
+        p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
     End Sub
 
     Public Sub New(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal lyr As String)
         Pt1 = New Vector3D(x1, y1, 0)
         Pt2 = New Vector3D(x2, y2, 0)
         ItemLayer = lyr
-        p = New Pen(Drawing.Color.White, 1)
+        p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
     End Sub
 
 
@@ -36,7 +36,7 @@ Friend Class Line
         Pt1 = New Vector3D(x1, y1, z1)
         Pt2 = New Vector3D(x2, y2, z2)
         ItemLayer = lyr
-        p = New Pen(Drawing.Color.White, 1)
+        p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
     End Sub
 
 

@@ -21,7 +21,7 @@ Friend Class Polygon
             Me.Points.Add(pts(i))
         Next
         ItemLayer = lyr
-        p = New Pen(Drawing.Color.White, 1)
+        p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
         Me.ItemLayer = lyr
     End Sub
 
@@ -30,7 +30,7 @@ Friend Class Polygon
         ' The list is copied, so later adds or removes on the caller's list do not change this
         ' polygon. The vertex objects themselves are shared.
         Points = New List(Of Vector3D)(pts)
-        p = New Pen(Drawing.Color.White, 1)
+        p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
         ItemLayer = lyr
     End Sub
 
