@@ -28,7 +28,7 @@ Class CadPoint
             End Using
         End If
         ' Saved so the dotted style used for selection can be reset after drawing.
-        Dim drsav = CType(Me.p.DashStyle, Integer)
+        Dim drsav = Me.p.DashStyle
         Dim pt1 As System.Drawing.Point = ctrl.absCoordToScreen(Me.Location + translation)
         If Not IsAbsoluteSize Then
             g.DrawLine(p, pt1.X - Me.PointSize, pt1.Y - Me.PointSize, pt1.X + Me.PointSize, pt1.Y + Me.PointSize)
@@ -43,7 +43,7 @@ Class CadPoint
             If Selected Then
                 p.DashStyle = Drawing2D.DashStyle.Dot
             Else
-                p.DashStyle = CType(drsav, Drawing2D.DashStyle)
+                p.DashStyle = drsav
             End If
             g.DrawLine(p, pt2, pt3)
             g.DrawLine(p, pt4, pt5)
@@ -51,7 +51,7 @@ Class CadPoint
                 ' Selection marker is a 10x10 pixel square centred on the point.
                 g.FillRectangle(System.Drawing.Brushes.CornflowerBlue, pt1.X - 5, pt1.Y - 5, 10, 10)
             End If
-            p.DashStyle = CType(drsav, Drawing2D.DashStyle)
+            p.DashStyle = drsav
         End If
         If DrawSnapBox IsNot Nothing Then
             Dim ptc = ctrl.absCoordToScreen(DrawSnapBox)
