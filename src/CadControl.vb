@@ -112,20 +112,19 @@ Public Class CadControl
 
     Private Sub CadControl_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         currentCoord = screenCoordToAbs(e.Location)
-        Dim scr As Vector2D = screenCoordToAbs(e.Location)
         If mode = ScreenMode.Normal Then
             RaiseEvent OnCursorPositionChanged(currentCoord)
             If ShowDragBox Then
                 Invalidate()
             Else
                 ' Snapping is skipped while a drag box is showing.
-                If SnapEnabled Then Snaps(New Vector3D(scr.X, scr.Y, 0))
+                If SnapEnabled Then Snaps(New Vector3D(currentCoord.X, currentCoord.Y, 0))
             End If
         ElseIf mode = ScreenMode.Pan Then
             ' The origin shifts by the world distance between the press point and the cursor,
             ' relative to the origin saved at press time.
-            OriginPoint.X = (oldBottomLeft.X + initialPanPoint.X) - scr.X
-            OriginPoint.Y = (oldBottomLeft.Y + initialPanPoint.Y) - scr.Y
+            OriginPoint.X = (oldBottomLeft.X + initialPanPoint.X) - currentCoord.X
+            OriginPoint.Y = (oldBottomLeft.Y + initialPanPoint.Y) - currentCoord.Y
 
             ' Repaint is deferred to the timer, so a burst of pan moves costs at most one repaint
             ' per 100 ms tick.
