@@ -152,8 +152,6 @@ Friend Class CadText
         ' becoming a RectangleF.
         Dim ptr As RectangleF = New Rectangle(x, y, sf.Width, sf.Height)
 
-        Dim r As RectangleF = New RectangleF(plcc.X, plcc.Y, sf.Width, sf.Height)
-
         ' Text whose scaled size is under 0.02 is not drawn.
         If f.Size >= 2 / 100 Then
             Try

@@ -190,8 +190,6 @@ Friend Class Ellipse
         If pt1 Is Nothing Or pt2 Is Nothing Then Return False
         Dim center As Vector2D = Location.ProjectOnXYPlane()
 
-        Dim cv As Vector2D = center - New Vector2D(XAxis / 2, YAxis / 2)
-
         Dim centerblx = center.X - (XAxis / 2)
         Dim centertrx = center.X + (XAxis / 2)
         Dim centerbly = (center.Y) - (YAxis / 2)

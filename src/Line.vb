@@ -108,10 +108,8 @@ Friend Class Line
         ' sign flips.
         If Math.Abs((Pt1 + (GetUnitVector() * ChordDistance) - pt).Magnitude() - ShorthandDistance) > 0.00000001 Then
             ChordDistance = -ChordDistance
-            Dim temppt As Vector3D = Pt1 + (GetUnitVector() * -ChordDistance) 'Temp store the point on the other side of the plumb point
         End If
 
-        Me.Length()
         ' Example with Pt1 (0,0,0) and Pt2 (4,0,0): pt (6,1,0) gives 1 and 6, past the end, so the
         ' result is the distance to Pt2, about 2.24. pt (-2,1,0) flips to -2 and returns the
         ' distance to Pt1, also about 2.24.

@@ -22,7 +22,6 @@ Friend Class Polygon
         Next
         ItemLayer = lyr
         p = New Pen(Drawing.Color.White, DEFAULT_PEN_WIDTH)
-        Me.ItemLayer = lyr
     End Sub
 
     Public Sub New(ByVal pts As List(Of Vector3D), ByVal lyr As String)
@@ -142,7 +141,6 @@ Friend Class Polygon
             ' pt, the foot lies behind pt1, so the sign is flipped.
             If Math.Abs((pt1 + (uv * chorddist) - pt).Magnitude - shordist) > 0.00000001 Then
                 chorddist = -chorddist
-                Dim tp As Vector3D = pt1 + (uv * -chorddist)
             End If
             If chorddist > 0 And chorddist < l1 Then
                 'this means that the perpendicular crosses the line
