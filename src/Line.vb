@@ -101,12 +101,12 @@ Friend Class Line
     Friend Overrides Function DistanceFromPoint(ByVal pt As Vector3D) As Single
         ' First the perpendicular distance to the infinite line, then the distance along it from
         ' Pt1 to the foot.
-        Dim ShorthandDistance As Double = (((Pt2 - Pt1).Cross(Pt1 - pt)).Magnitude() / ((Pt2 - Pt1).Magnitude()))
-        Dim ChordDistance As Double = (((pt - Pt1).Magnitude() ^ 2 - ShorthandDistance ^ 2) ^ 0.5)
+        Dim PerpendicularDistance As Double = (((Pt2 - Pt1).Cross(Pt1 - pt)).Magnitude() / ((Pt2 - Pt1).Magnitude()))
+        Dim ChordDistance As Double = (((pt - Pt1).Magnitude() ^ 2 - PerpendicularDistance ^ 2) ^ 0.5)
 
         ' If stepping ChordDistance toward Pt2 misses the foot, the foot is behind Pt1 and the
         ' sign flips.
-        If Math.Abs((Pt1 + (GetUnitVector() * ChordDistance) - pt).Magnitude() - ShorthandDistance) > 0.00000001 Then
+        If Math.Abs((Pt1 + (GetUnitVector() * ChordDistance) - pt).Magnitude() - PerpendicularDistance) > 0.00000001 Then
             ChordDistance = -ChordDistance
         End If
 
@@ -115,7 +115,7 @@ Friend Class Line
         ' distance to Pt1, also about 2.24.
         If ChordDistance > 0 And ChordDistance < Me.Length() Then
             'this means that the perpendicular crosses the line
-            Return ShorthandDistance
+            Return PerpendicularDistance
         ElseIf ChordDistance < 0 Then
             'one of the endpoints is closer
             Return (Pt1 - pt).Magnitude
