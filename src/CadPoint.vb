@@ -20,11 +20,11 @@ Class CadPoint
         If translation Is Nothing Then
             translation = New Vector3D(0, 0, 0)
         End If
-        Dim dpen = ctrl.layers.GetLayer(ItemLayer)
+        Dim l = ctrl.layers.GetLayer(ItemLayer)
         ' The pen is rebuilt only when the layer colour changes, and it keeps the current width.
-        If Me.p.Color <> dpen.LayerColor Then
+        If Me.p.Color <> l.LayerColor Then
             Using oldPen = Me.p
-                Me.p = New System.Drawing.Pen(dpen.LayerColor, oldPen.Width)
+                Me.p = New System.Drawing.Pen(l.LayerColor, oldPen.Width)
             End Using
         End If
         ' Saved so the dotted style used for selection can be reset after drawing.
