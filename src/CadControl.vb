@@ -134,13 +134,13 @@ Public Class CadControl
     End Sub
 
     Private Sub CadControl_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
-        Dim selectionBox As New Vector3D(currentCoord.X, currentCoord.Y, 0)
+        Dim clickPoint As New Vector3D(currentCoord.X, currentCoord.Y, 0)
         If e.Button = Windows.Forms.MouseButtons.Left Then
             If SelectEnabled Then
                 ' While points are requested, left clicks feed the queue instead of selecting.
                 ' This only happens when SelectEnabled is on.
                 If ptQueue.pointQueue > 0 Then
-                    ptQueue.addPoint(New Vector3D(currentCoord.X, currentCoord.Y, 0), Me)
+                    ptQueue.addPoint(clickPoint, Me)
                 Else
                     ' A snapped item takes priority and is toggled without searching for the
                     ' nearest item.
@@ -156,7 +156,7 @@ Public Class CadControl
                     For Each d In DrawnItems
                         ' The world distance times zoom gives pixels, so the pick radius stays 5
                         ' px at any zoom. The closest item within it wins.
-                        Dim dist As Single = CSng(d.DistanceFromPoint(selectionBox) * zoom)
+                        Dim dist As Single = CSng(d.DistanceFromPoint(clickPoint) * zoom)
                         If dist < selectionDistance Then
                             clickedItem = d
                             selectionDistance = dist
