@@ -33,8 +33,4 @@ Public Class Vector2D
     Public Function Unit() As Vector2D
         Return Me * (1 / Magnitude())
     End Function
-
-    Public Function Dot(ByVal v As Vector2D) As Double
-        Return X * v.X + Y * v.Y
-    End Function
 End Class

@@ -6,9 +6,6 @@ Public Class Vector3D
     Public Property Y As Double
     Public Property Z As Double
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(ByVal x As Double, ByVal y As Double, ByVal z As Double)
         Me.X = x
         Me.Y = y
